@@ -175,7 +175,7 @@ Imports System.Windows.Media
                     Throw New IOException("Zip entry is outside the extraction folder: " & entry.FileName)
                 End If
                 ' Existing files are overwritten.
-                entry.Extract(ZipExtractFolder, True)
+                entry.Extract(ZipExtractFolder, ExtractExistingFileAction.OverwriteSilently)
             Next
 
         Catch ex As Exception
