@@ -160,23 +160,24 @@ Imports System.Windows.Media
 
     Private Shared Function unzipfile(ByVal ZipExtractFolder As String, ByVal ZipFileToExtract As String) As Boolean
         Try
-            Dim zip As ZipFile = ZipFile.Read(ZipFileToExtract)
-            ' The trailing separator keeps the prefix check below from accepting a sibling folder,
-            ' e.g. "C:\App" against "C:\AppOld\x".
-            Dim extractRoot As String = Path.GetFullPath(If(String.IsNullOrEmpty(ZipExtractFolder), ".", ZipExtractFolder))
-            If Not extractRoot.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
-                extractRoot &= Path.DirectorySeparatorChar
-            End If
-            For Each entry As ZipEntry In zip
-                Dim targetPath As String = Path.GetFullPath(Path.Combine(extractRoot, entry.FileName))
-                If Not targetPath.StartsWith(extractRoot, StringComparison.OrdinalIgnoreCase) Then
-                    ' Entries extracted before the rejected one stay on disk, and the method
-                    ' returns False.
-                    Throw New IOException("Zip entry is outside the extraction folder: " & entry.FileName)
+            Using zip As ZipFile = ZipFile.Read(ZipFileToExtract)
+                ' The trailing separator keeps the prefix check below from accepting a sibling folder,
+                ' e.g. "C:\App" against "C:\AppOld\x".
+                Dim extractRoot As String = Path.GetFullPath(If(String.IsNullOrEmpty(ZipExtractFolder), ".", ZipExtractFolder))
+                If Not extractRoot.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
+                    extractRoot &= Path.DirectorySeparatorChar
                 End If
-                ' Existing files are overwritten.
-                entry.Extract(ZipExtractFolder, ExtractExistingFileAction.OverwriteSilently)
-            Next
+                For Each entry As ZipEntry In zip
+                    Dim targetPath As String = Path.GetFullPath(Path.Combine(extractRoot, entry.FileName))
+                    If Not targetPath.StartsWith(extractRoot, StringComparison.OrdinalIgnoreCase) Then
+                        ' Entries extracted before the rejected one stay on disk, and the method
+                        ' returns False.
+                        Throw New IOException("Zip entry is outside the extraction folder: " & entry.FileName)
+                    End If
+                    ' Existing files are overwritten.
+                    entry.Extract(ZipExtractFolder, ExtractExistingFileAction.OverwriteSilently)
+                Next
+            End Using
 
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Critical)
@@ -197,31 +198,28 @@ Imports System.Windows.Media
         Dim key As RegistryKey
         Dim key1 As RegistryKey
         If HKCU Then
-            If IsNothing(Registry.CurrentUser.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)) Then
+            key = Registry.CurrentUser.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)
+            If IsNothing(key) Then
                 key1 = Registry.CurrentUser.OpenSubKey("SOFTWARE", True)
                 ' CreateSubKey also creates any missing intermediate keys.
                 key = key1.CreateSubKey(regpath & "\" & subpath)
                 key1.Close()
-            Else
-                key = Registry.CurrentUser.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)
             End If
         Else
             Dim roleUser As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(System.Security.Principal.WindowsIdentity.GetCurrent())
             If Not roleUser.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator) Then
-                If IsNothing(Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" & regpath & "\" & subpath, True)) Then
+                key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" & regpath & "\" & subpath, True)
+                If IsNothing(key) Then
                     key1 = Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\", True)
                     key = key1.CreateSubKey(regpath & "\" & subpath)
                     key1.Close()
-                Else
-                    key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Classes\VirtualStore\MACHINE\SOFTWARE\" & regpath & "\" & subpath, True)
                 End If
             Else
-                If IsNothing(Registry.LocalMachine.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)) Then
+                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)
+                If IsNothing(key) Then
                     key1 = Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
                     key = key1.CreateSubKey(regpath & "\" & subpath)
                     key1.Close()
-                Else
-                    key = Registry.LocalMachine.OpenSubKey("SOFTWARE\" & regpath & "\" & subpath, True)
                 End If
             End If
         End If
