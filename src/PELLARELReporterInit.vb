@@ -79,8 +79,8 @@ Imports System.Windows.Media
                     'Create Reporter Button
                     Dim rptButton As PushButton = CType(ribbonPanel.AddItem(buttonData), PushButton)
                     rptButton.ToolTip = sTooltipText
-                    CType(rptButton, RibbonButton).LargeImage = GetImageStream(Ribbon_32x32_Name)
-                    CType(rptButton, RibbonButton).Image = GetImageStream(Ribbon_16x16_Name)
+                    rptButton.LargeImage = GetImageStream(Ribbon_32x32_Name)
+                    rptButton.Image = GetImageStream(Ribbon_16x16_Name)
 
                     Dim contexthelp As ContextualHelp = New ContextualHelp(ContextualHelpType.Url, "http://help.reporter-tools.example/support/categories/reporter/")
 
@@ -101,8 +101,8 @@ Imports System.Windows.Media
                 'Create Reporter Button
                 Dim rptButton As PushButton = CType(ribbonPanel.AddItem(buttonData), PushButton)
                 rptButton.ToolTip = sTooltipText
-                CType(rptButton, RibbonButton).LargeImage = GetImageStream(Ribbon_32x32_Name)
-                CType(rptButton, RibbonButton).Image = GetImageStream(Ribbon_16x16_Name)
+                rptButton.LargeImage = GetImageStream(Ribbon_32x32_Name)
+                rptButton.Image = GetImageStream(Ribbon_16x16_Name)
 
                 Dim contexthelp As ContextualHelp = New ContextualHelp(ContextualHelpType.Url, "http://help.reporter-tools.example/support/categories/reporter/")
 
