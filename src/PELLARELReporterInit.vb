@@ -74,10 +74,9 @@ Imports System.Windows.Media
                 ' second one.
                 If PELLARELPanel.Name.ToUpper.Equals(sPanelName.ToUpper) Then '.. this needs to be case independent check
                     panelAvailable = True
-                    Dim ribbonPanel As RibbonPanel = PELLARELPanel
 
                     'Create Reporter Button
-                    Dim rptButton As PushButton = CType(ribbonPanel.AddItem(buttonData), PushButton)
+                    Dim rptButton As PushButton = CType(PELLARELPanel.AddItem(buttonData), PushButton)
                     rptButton.ToolTip = sTooltipText
                     rptButton.LargeImage = GetImageStream(Ribbon_32x32_Name)
                     rptButton.Image = GetImageStream(Ribbon_16x16_Name)
