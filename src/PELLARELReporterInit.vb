@@ -47,14 +47,14 @@ Imports System.Windows.Media
 
             Dim sTab As String = "PELLAREL Tools"
             Dim PELLARELPanels As List(Of RibbonPanel) = Nothing
-            Dim sCreated As Boolean = True
+            Dim bTabExisted As Boolean = True
             Dim bInTab As Boolean = False
             ' GetRibbonPanels throws when the tab does not exist yet, which is what triggers
             ' creating it.
             Try
                 PELLARELPanels = app.GetRibbonPanels(sTab) ''''new feature of 2013
             Catch ex As Exception
-                sCreated = False ''''we can create our tab first
+                bTabExisted = False ''''we can create our tab first
                 Try
                     app.CreateRibbonTab(sTab)
                     PELLARELPanels = app.GetRibbonPanels(sTab)
@@ -144,12 +144,12 @@ Imports System.Windows.Media
 
 
     'Transform Image file into Icon bitmap used for user interface display.
-    Private Function GetImageStream(ByVal ImageFullPath As String) As ImageSource
+    Private Function GetImageStream(ByVal ResourceName As String) As ImageSource
         Dim bmpImageSource As ImageSource
         Dim BitmapDecoder As PngBitmapDecoder
         ' The argument is a manifest resource name and must match exactly. When no resource
         ' matches, Nothing is returned and the button shows no image.
-        Dim myStream As Stream = My.Application.GetType.Assembly.GetManifestResourceStream(ImageFullPath)
+        Dim myStream As Stream = My.Application.GetType.Assembly.GetManifestResourceStream(ResourceName)
         If Not IsNothing(myStream) Then
             BitmapDecoder = New PngBitmapDecoder(myStream, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
             bmpImageSource = BitmapDecoder.Frames(0)
